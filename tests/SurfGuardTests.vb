@@ -1,0 +1,76 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+
+Public Class SurfGuardTests
+    Const S As String = "<!:^>"
+
+    <Fact>
+    Public Sub StartsOnFirstFreePortAndEndsOnExit()
+        Dim dir As String = Folder("surfguard.exe")
+        Try
+            Using busy As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+                busy.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, False)
+                busy.Bind(New IPEndPoint(IPAddress.Loopback, 8574))
+                Dim guard As Process = Start(dir, "surfguard.exe")
+                Assert.Equal(8575, PortOf(Path.Combine(dir, "surfguard.port")))
+                Send(8575, "exit")
+                Assert.True(guard.WaitForExit(10000))
+            End Using
+        Finally
+            Clean(dir)
+        End Try
+    End Sub
+
+    ' Waits for the restart: SurfGuard sends "exit", writes state.txt and crash, starts a new SafeSurf and ends.
+    Private Function Restarted(dir As String, guard As Process, u As UdpClient) As String
+        Dim t As String
+        Do
+            t = Receive(u, 90)
+        Loop While t = "ping"
+        Assert.Equal("exit", t)
+        Assert.True(guard.WaitForExit(10000))
+        Assert.True(File.Exists(Path.Combine(dir, "crash")))
+        Assert.True(PortOf(Path.Combine(dir, "safesurf.port")) > 0)
+        Return File.ReadAllText(Path.Combine(dir, "state.txt"))
+    End Function
+
+    <Fact>
+    Public Sub PingsSafeSurfAndRestartsItWhenAnswersStop()
+        Dim dir As String = Folder("surfguard.exe", "safesurf.exe")
+        Try
+            Using u As UdpClient = Listen(Path.Combine(dir, "safesurf.port"))
+                Dim guard As Process = Start(dir, "surfguard.exe")
+                Dim clock As Stopwatch = Stopwatch.StartNew()
+                Assert.Equal("ping", Receive(u, 60))
+                Assert.InRange(clock.Elapsed.TotalSeconds, 44, 60)
+                Assert.False(File.Exists(Path.Combine(dir, "safesurf.port")))
+                Send(PortOf(Path.Combine(dir, "surfguard.port")), "ping")
+                clock.Restart()
+                Assert.Equal(S & S & S & S & "0" & S & "1" & S, Restarted(dir, guard, u))
+                Assert.InRange(clock.Elapsed.TotalSeconds, 58, 70)
+            End Using
+        Finally
+            Clean(dir)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RestartsSafeSurfWhenAStepHangs()
+        Dim dir As String = Folder("surfguard.exe", "safesurf.exe")
+        Try
+            Using u As UdpClient = Listen(Path.Combine(dir, "safesurf.port"))
+                Dim guard As Process = Start(dir, "surfguard.exe")
+                Dim port As Integer = PortOf(Path.Combine(dir, "surfguard.port"))
+                Send(port, "st" & S & "x")
+                Send(port, "st" & S & "2" & S & "1" & S & "Логин" & S & "pw" & S & "cr1" & S & "hash" & S & "crv1" & S & "4")
+                Send(port, "st" & S & "2" & S & "3" & S & "cr3" & S & "0" & S & "crv3" & S & "6")
+                Dim clock As Stopwatch = Stopwatch.StartNew()
+                Assert.Equal("Логин" & S & "pw" & S & "hash" & S & "cr3" & S & "2" & S & "7" & S & "crv3", Restarted(dir, guard, u))
+                Assert.InRange(clock.Elapsed.TotalSeconds, 58, 70)
+            End Using
+        Finally
+            Clean(dir)
+        End Try
+    End Sub
+End Class
