@@ -22,7 +22,7 @@ Public Class SurfGuardTests
         End Try
     End Sub
 
-    ' Waits for the restart: SurfGuard sends "exit", writes state.txt and crash, starts a new SafeSurf and ends.
+    ' Waits for the restart: SurfGuard sends "exit", writes state.txt and crash, starts a new SafeSurf that keeps running, and ends.
     Private Function Restarted(dir As String, guard As Process, u As UdpClient) As String
         Dim t As String
         Do
@@ -32,6 +32,10 @@ Public Class SurfGuardTests
         Assert.True(guard.WaitForExit(10000))
         Assert.True(File.Exists(Path.Combine(dir, "crash")))
         Assert.True(PortOf(Path.Combine(dir, "safesurf.port")) > 0)
+        Threading.Thread.Sleep(3000)
+        Dim surf As Process = Process.Start("pgrep", "-f " & dir & ".safesurf.exe")
+        surf.WaitForExit()
+        Assert.Equal(0, surf.ExitCode)
         Return File.ReadAllText(Path.Combine(dir, "state.txt"))
     End Function
 
