@@ -33,45 +33,54 @@ Public Class SafeSurfTests
     End Sub
 
     <Fact>
-    Public Sub TaskMenuHidesAndHandsFocusToMainWindow()
+    Public Sub TaskMenuLoadsOutOfSightWithItsIcon()
         Dim menu As New FormTaskMenu
         menu.Show()
-        f.cf.Show()
         Assert.Equal(-1000, menu.Left)
         Assert.Equal(16, menu.Icon.Width)
-        menu.Focus()
-        Application.DoEvents()
-        Assert.True(f.cf.Focused)
     End Sub
 
-    ' Minimising needs a window manager.
-    <Fact>
-    Public Sub MinimisingTaskMenuMinimisesMainWindow()
+    ' Shows a new main window and the task menu under a window manager, as on a user's desktop,
+    ' and lets them handle what act does to the task menu.
+    Private Function OnDesktop(act As Action(Of FormTaskMenu)) As FormTaskMenu
         Dim wm As Process = Process.Start("openbox")
         Try
             Threading.Thread.Sleep(1000)
+            f.cf = New Form
             Dim menu As New FormTaskMenu
-            menu.Show()
             f.cf.Show()
-            menu.WindowState = FormWindowState.Minimized
+            menu.Show()
+            act(menu)
             For i As Integer = 1 To 20
                 Application.DoEvents()
                 Threading.Thread.Sleep(50)
             Next
-            Assert.Equal(FormWindowState.Normal, menu.WindowState)
-            Assert.Equal(FormWindowState.Minimized, f.cf.WindowState)
+            Return menu
         Finally
-            wm.Kill()
+            Process.Start("openbox", "--exit")
+            wm.WaitForExit()
         End Try
+    End Function
+
+    <Fact>
+    Public Sub TaskMenuHandsFocusToMainWindow()
+        OnDesktop(Sub(menu) menu.Focus())
+        Assert.True(f.cf.Focused)
+    End Sub
+
+    <Fact>
+    Public Sub MinimisingTaskMenuMinimisesMainWindow()
+        Assert.Equal(FormWindowState.Normal, OnDesktop(Sub(menu) menu.WindowState = FormWindowState.Minimized).WindowState)
+        Assert.Equal(FormWindowState.Minimized, f.cf.WindowState)
     End Sub
 
     <Fact>
     Public Sub ClosingMainWindowSendsExit()
+        f.cf = New Form
         Using u As UdpClient = Listen(SafeSurf.My.Application.Info.DirectoryPath & "\surfguard.port")
             f.cf.Show()
             f.cf.Close()
             Assert.Equal("exit", Receive(u, 10))
         End Using
-        f.cf = New Form
     End Sub
 End Class

@@ -22,59 +22,55 @@ Public Class SurfGuardTests
         End Try
     End Sub
 
-    ' Waits for the restart: SurfGuard sends "exit", writes state.txt and crash, starts a new SafeSurf that keeps running, and ends.
-    Private Function Restarted(dir As String, guard As Process, u As UdpClient) As String
-        Dim t As String
-        Do
-            t = Receive(u, 90)
-        Loop While t = "ping"
-        Assert.Equal("exit", t)
-        Assert.True(guard.WaitForExit(10000))
-        Assert.True(File.Exists(Path.Combine(dir, "crash")))
-        Assert.True(PortOf(Path.Combine(dir, "safesurf.port")) > 0)
-        Threading.Thread.Sleep(3000)
-        Dim surf As Process = Process.Start("pgrep", "-f " & dir & ".safesurf.exe")
-        surf.WaitForExit()
-        Assert.Equal(0, surf.ExitCode)
-        Return File.ReadAllText(Path.Combine(dir, "state.txt"))
-    End Function
-
-    <Fact>
-    Public Sub PingsSafeSurfAndRestartsItWhenAnswersStop()
+    ' Starts SurfGuard beside a SafeSurf, leads it to a restart and waits for it: SurfGuard sends "exit",
+    ' writes state.txt and crash, starts a new SafeSurf that keeps running, and ends. Returns state.txt.
+    Private Function Restarted(lead As Action(Of String, UdpClient)) As String
         Dim dir As String = Folder("surfguard.exe", "safesurf.exe")
         Try
             Using u As UdpClient = Listen(Path.Combine(dir, "safesurf.port"))
                 Dim guard As Process = Start(dir, "surfguard.exe")
+                lead(dir, u)
+                Dim clock As Stopwatch = Stopwatch.StartNew()
+                Dim t As String
+                Do
+                    t = Receive(u, 90)
+                Loop While t = "ping"
+                Assert.Equal("exit", t)
+                Assert.InRange(clock.Elapsed.TotalSeconds, 58, 70)
+                Assert.True(guard.WaitForExit(10000))
+                Assert.True(File.Exists(Path.Combine(dir, "crash")))
+                Assert.True(PortOf(Path.Combine(dir, "safesurf.port")) > 0)
+                Threading.Thread.Sleep(3000)
+                Dim surf As Process = Process.Start("pgrep", "-f " & dir & ".safesurf.exe")
+                surf.WaitForExit()
+                Assert.Equal(0, surf.ExitCode)
+                Return File.ReadAllText(Path.Combine(dir, "state.txt"))
+            End Using
+        Finally
+            Clean(dir)
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub PingsSafeSurfAndRestartsItWhenAnswersStop()
+        Assert.Equal(S & S & S & S & "0" & S & "1" & S, Restarted(
+            Sub(dir, u)
                 Dim clock As Stopwatch = Stopwatch.StartNew()
                 Assert.Equal("ping", Receive(u, 60))
                 Assert.InRange(clock.Elapsed.TotalSeconds, 44, 60)
                 Assert.False(File.Exists(Path.Combine(dir, "safesurf.port")))
                 Send(PortOf(Path.Combine(dir, "surfguard.port")), "ping")
-                clock.Restart()
-                Assert.Equal(S & S & S & S & "0" & S & "1" & S, Restarted(dir, guard, u))
-                Assert.InRange(clock.Elapsed.TotalSeconds, 58, 70)
-            End Using
-        Finally
-            Clean(dir)
-        End Try
+            End Sub))
     End Sub
 
     <Fact>
     Public Sub RestartsSafeSurfWhenAStepHangs()
-        Dim dir As String = Folder("surfguard.exe", "safesurf.exe")
-        Try
-            Using u As UdpClient = Listen(Path.Combine(dir, "safesurf.port"))
-                Dim guard As Process = Start(dir, "surfguard.exe")
+        Assert.Equal("Логин" & S & "pw" & S & "hash" & S & "cr3" & S & "2" & S & "7" & S & "crv3", Restarted(
+            Sub(dir, u)
                 Dim port As Integer = PortOf(Path.Combine(dir, "surfguard.port"))
                 Send(port, "st" & S & "x")
                 Send(port, "st" & S & "2" & S & "1" & S & "Логин" & S & "pw" & S & "cr1" & S & "hash" & S & "crv1" & S & "4")
                 Send(port, "st" & S & "2" & S & "3" & S & "cr3" & S & "0" & S & "crv3" & S & "6")
-                Dim clock As Stopwatch = Stopwatch.StartNew()
-                Assert.Equal("Логин" & S & "pw" & S & "hash" & S & "cr3" & S & "2" & S & "7" & S & "crv3", Restarted(dir, guard, u))
-                Assert.InRange(clock.Elapsed.TotalSeconds, 58, 70)
-            End Using
-        Finally
-            Clean(dir)
-        End Try
+            End Sub))
     End Sub
 End Class
