@@ -56,8 +56,9 @@ Module Run
     End Function
 
     Sub Send(port As Integer, t As String)
+        Dim b() As Byte = Cp1251.GetBytes(t)
         Using u As New UdpClient()
-            u.Send(Cp1251.GetBytes(t), Cp1251.GetBytes(t).Length, "127.0.0.1", port)
+            u.Send(b, b.Length, "127.0.0.1", port)
         End Using
     End Sub
 End Module
