@@ -23,7 +23,7 @@ Public Class SurfGuardTests
     End Sub
 
     ' Starts SurfGuard beside a SafeSurf, leads it to a restart and waits for it: SurfGuard sends "exit",
-    ' writes state.txt and crash, starts a new SafeSurf that keeps running, and ends. Returns state.txt.
+    ' writes state.txt, sealed to the user, and crash, starts a new SafeSurf that keeps running, and ends. Returns state.txt.
     Private Function Restarted(lead As Action(Of String, UdpClient)) As String
         Dim dir As String = Folder("surfguard.exe", "safesurf.exe")
         Try
@@ -44,7 +44,7 @@ Public Class SurfGuardTests
                 Dim surf As Process = Process.Start("pgrep", "-f " & dir & ".safesurf.exe")
                 surf.WaitForExit()
                 Assert.Equal(0, surf.ExitCode)
-                Return File.ReadAllText(Path.Combine(dir, "state.txt"))
+                Return System.Text.Encoding.UTF8.GetString(System.Security.Cryptography.ProtectedData.Unprotect(File.ReadAllBytes(Path.Combine(dir, "state.txt")), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser))
             End Using
         Finally
             Clean(dir)

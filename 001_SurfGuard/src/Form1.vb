@@ -30,7 +30,7 @@ Public Class Form1
         Dim s As String
         s = Login & "<!:^>" & Pass & "<!:^>" & PassHash & "<!:^>" & Cr & "<!:^>" & SurfState _
             & "<!:^>" & (RestartErr + 1) & "<!:^>" & Crv
-        My.Computer.FileSystem.WriteAllText(My.Application.Info.DirectoryPath & "\state.txt", s, False)
+        My.Computer.FileSystem.WriteAllBytes(My.Application.Info.DirectoryPath & "\state.txt", System.Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(s), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser), False)
         ProcessKiller("safesurf.exe")
         My.Computer.FileSystem.WriteAllText(My.Application.Info.DirectoryPath & "\crash", "123", False)
         Shell(My.Application.Info.DirectoryPath & "\safesurf.exe", AppWinStyle.NormalFocus)
