@@ -143,7 +143,7 @@ Public Class Form1
     Private Sub tPing_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tPing.Tick
         On Error Resume Next
         uSend("ping")
-        Ping = Ping + 1
+        Interlocked.Increment(Ping)
         If Ping > IIf(FirstPing, 30, 300) Then Restart()
     End Sub
     Sub DoEvents()
@@ -173,7 +173,7 @@ Public Class Form1
     Private Sub tTmr_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tTmr.Tick
         On Error Resume Next
         If SurfState = 2 Then
-            If SurfAction > 0 Then Tm = Tm + 1
+            If SurfAction > 0 Then Interlocked.Increment(Tm)
             If SurfAction = 1 And Tm > 300 Then Restart()
             If SurfAction = 2 And Tm > 300 Then Restart()
             If SurfAction = 3 And Tm > (Tmw + 60) Then Restart()
