@@ -78,7 +78,6 @@ Public Class Form1
         While C
             Try
                 bArr = cs.Receive(remoteEndPoint)
-                Dim bs As New BitArray(bArr)
                 Dim z As String = System.Text.Encoding.GetEncoding("windows-1251").GetString(bArr)
                 Dim f() As String = Split(z, "<!:^>")
                 If z = "ping" Then
