@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Threading
 
 Public Class Form1
-    Dim C As Boolean = True
+    Dim Receiving As Boolean = True
     Dim Ping As Integer
     Dim SurfState As Byte
     Dim SurfAction As Byte
@@ -75,7 +75,7 @@ Public Class Form1
             Catch ex As Exception
             End Try
         End If
-        While C
+        While Receiving
             Try
                 bArr = cs.Receive(remoteEndPoint)
                 Dim z As String = System.Text.Encoding.GetEncoding("windows-1251").GetString(bArr)
@@ -151,7 +151,7 @@ Public Class Form1
     End Sub
     Private Sub Form1_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         On Error Resume Next
-        C = False
+        Receiving = False
         End
     End Sub
 
