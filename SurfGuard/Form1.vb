@@ -57,7 +57,7 @@ Public Class Form1
         Dim cs As UdpClient
         Dim bArr() As Byte
         Dim iPort As Integer = 0
-        For port = 8574 To 30000
+        For port = RecPort To 30000
             Try
                 Dim ipep As New System.Net.IPEndPoint(System.Net.IPAddress.Parse("127.0.0.1"), port)
                 cs = New UdpClient(ipep)
