@@ -59,8 +59,7 @@ Public Class Form1
         Dim iPort As Integer = 0
         For port = RecPort To 30000
             Try
-                Dim ipep As New System.Net.IPEndPoint(System.Net.IPAddress.Parse("127.0.0.1"), port)
-                cs = New UdpClient(ipep)
+                cs = New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.1"), port))
                 remoteEndPoint = New IPEndPoint(IPAddress.Parse("127.0.0.1"), port)
                 iPort = port
                 Exit For
@@ -125,9 +124,7 @@ Public Class Form1
     End Sub
     Sub uSend(ByVal t As String)
         On Error Resume Next
-        Dim p As Boolean
-        p = My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\safesurf.port")
-        If p Then
+        If My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\safesurf.port") Then
             SendPort = CInt(My.Computer.FileSystem.ReadAllText(My.Application.Info.DirectoryPath & "\safesurf.port"))
             If SendPort <= 0 Then SendPort = 8573
             My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\safesurf.port")
